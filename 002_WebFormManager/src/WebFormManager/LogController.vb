@@ -2,7 +2,6 @@ Imports System.Data.OleDb
 Imports System.Web.Mvc
 Imports System.Web.Mvc.Html
 
-Namespace WebFormManager
 Public Class LogController
     Inherits System.Web.Mvc.Controller
 
@@ -275,4 +274,3 @@ Public Class LogController
     End Function
 
 End Class
-End Namespace

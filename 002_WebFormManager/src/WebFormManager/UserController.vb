@@ -2,7 +2,6 @@ Imports System.Web.Mvc
 Imports System.Transactions
 Imports WebFormManager.Models
 
-Namespace WebFormManager
 Public Class UserController
     Inherits System.Web.Mvc.Controller
 
@@ -800,4 +799,3 @@ Public Class UserController
     End Function
 End Class
 
-End Namespace
