@@ -371,7 +371,7 @@ Public Class HomeController
                     ModelState.AddModelError("", "町名・番地に機種依存文字は使えません")
                 End If
                 If obj.ADDRESS3.Length > 40 Then
-                    ModelState.AddModelError("", "町名・番地は３０文字以内で入力してください")
+                    ModelState.AddModelError("", "町名・番地は４０文字以内で入力してください")
                 End If
 
                 If Util.IncludeHarfCharacter(obj.ADDRESS4) Then

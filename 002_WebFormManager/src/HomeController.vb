@@ -474,7 +474,6 @@ Public Class HomeController
         End If
         ' The CSV is written straight to the response instead of through a view.
         Response.Write(csv_data.ToString())
-        Response.End()
 
         ' ダウンロードログの記録
         Try
@@ -488,7 +487,7 @@ Public Class HomeController
             Return RedirectToAction("Maintenance", "Home")
         End Try
 
-        Return View()
+        Return New EmptyResult()
     End Function
 
     Function Detail(ByVal id As String) As ActionResult
@@ -658,7 +657,7 @@ Public Class HomeController
             Session("SelectStatus") = Nothing
             Session("StatusUpdateData") = Nothing
             Session("PID") = Nothing
-            Return RedirectToAction("Detail", "Home")
+            Return RedirectToAction("Detail", "Home", New With {.id = Session("EditSeqId")})
         End If
 
         ' Stored before validation so that a rejected post keeps the chosen status.
