@@ -22,6 +22,9 @@ Public Class HomeController
         Response.ContentType = "image/jpeg"
         Dim MyMemoryStream As New MemoryStream()
         MyBitMap.Save(MyMemoryStream, Imaging.ImageFormat.Jpeg)
+        MyFont.Dispose()
+        MyGraphics.Dispose()
+        MyBitMap.Dispose()
         ' Save leaves the stream position at the end, and FileStreamResult reads from the current
         ' position, so without this rewind the response body would be empty.
         MyMemoryStream.Seek(0, SeekOrigin.Begin)
@@ -120,6 +123,8 @@ Public Class HomeController
     Function Entry(ByVal collection As FormCollection) As ActionResult
 
         Dim obj As EntryData = New EntryData
+        ' Any post to Entry takes the user back to the entry step; only a valid one moves on.
+        Session.Item("PID") = "PIDEntry"
 
         If collection("button") = "次へ" Then
             If (Session("WartermarkErrorCount") Is Nothing AndAlso obj IsNot Nothing AndAlso obj.IsBack) Then
@@ -191,6 +196,8 @@ Public Class HomeController
             Session.Item("PID") = "PIDCofirm"
             Session.Item("WartermarkErrorCount") = 0 '正常入力に出来た場合
             Return RedirectToAction("Confirm", "Home")
+        ElseIf (Util.GetAppSetting("TEST_MODE").ToUpper <> "ON") Then
+            Return RedirectToAction("Entry", "Home")
         Else
             '入力画面のリセット
             obj.KANJI_SEI = "山田"
@@ -499,6 +506,10 @@ Public Class HomeController
 
     <HttpPost()> _
     Function Confirm(ByVal collection As FormCollection) As ActionResult
+        ' Both buttons need the same step as Confirm GET: a validated entry in this session.
+        If (Session.Item("PID") <> "PIDCofirm") Then
+            Return RedirectToAction("Entry", "Home")
+        End If
         Dim entryDataObj As EntryData = TryCast(Session("EntryData"), EntryData)
 
         If collection("button") = "次へ" Then

@@ -99,7 +99,9 @@ Public Class Util
         If RegKey Is Nothing Then
             Return ""
         Else
-            Return RegKey.GetValue(Value, CType("", Object)).ToString()
+            Dim RegValue As String = RegKey.GetValue(Value, CType("", Object)).ToString()
+            RegKey.Close()
+            Return RegValue
         End If
     End Function
 
@@ -244,7 +246,7 @@ Public Class Util
 
         Dim r As Regex
 
-        r = New Regex("^[ァ-ヶ|ー]+$")
+        r = New Regex("^[ァ-ヶー]+$")
 
         Return r.IsMatch(value)
 

@@ -157,7 +157,7 @@ Public Class HomeController
         Dim session_current_page As Object
         Dim current_page As Integer
         ' The page number lives in the session across posts; a post with neither paging button
-        ' keeps the stored page.
+        ' starts again from the first page.
         session_current_page = Session("list_page")
 
         If session_current_page Is Nothing Then
@@ -173,7 +173,7 @@ Public Class HomeController
             ' 次頁が押下された場合、ページカウンタを一つ進める
             current_page = current_page + 1
         Else
-            current_page = current_page
+            current_page = 0
         End If
 
         Session("list_page") = current_page
@@ -201,7 +201,7 @@ Public Class HomeController
                           (collection("zip") = "" OrElse (r.ZIP1 & r.ZIP2) = collection("zip")) And _
                           (collection("email") = "" OrElse r.E_MAIL = collection("email")) And _
                           (collection("from_date") = "" OrElse r.REQUEST_DATE >= from_date) And _
-                          (collection("to_date") = "" OrElse r.REQUEST_DATE <= to_date) _
+                          (collection("to_date") = "" OrElse r.REQUEST_DATE < to_date) _
                     Select r).Count()
 
 
@@ -215,7 +215,7 @@ Public Class HomeController
                           (collection("zip") = "" OrElse (r.ZIP1 & r.ZIP2) = collection("zip")) And _
                           (collection("email") = "" OrElse r.E_MAIL = collection("email")) And _
                           (collection("from_date") = "" OrElse r.REQUEST_DATE >= from_date) And _
-                          (collection("to_date") = "" OrElse r.REQUEST_DATE <= to_date) _
+                          (collection("to_date") = "" OrElse r.REQUEST_DATE < to_date) _
                     Select r).Skip(index * page_size).Take(page_size)
 
         Catch ex As Exception
@@ -416,7 +416,7 @@ Public Class HomeController
         Try
             model.RequestData = (From r In dc.GetTable(Of RequestData)() _
                  Where r.REQUEST_DATE >= from_date AndAlso _
-                       r.REQUEST_DATE <= to_date)
+                       r.REQUEST_DATE < to_date)
         Catch ex As Exception
             Return RedirectToAction("Maintenance", "Home")
         End Try
@@ -779,6 +779,7 @@ Public Class HomeController
         Session("MessageBoxTitle") = "ステータス更新完了"
         Session("MessageBoxMessage") = "ステータス更新が完了しました"
         Session("StatusUpdateData") = Nothing
+        Session("SelectStatus") = Nothing
         Session("PID") = Nothing
         Return RedirectToAction("MessageBox", "Home")
     End Function

@@ -98,7 +98,9 @@ Public Class Util
         If key Is Nothing Then
             Return "" ' Key Not Found!
         End If
-        Return key.GetValue(Value, "").ToString()
+        Dim regValue As String = key.GetValue(Value, "").ToString()
+        key.Close()
+        Return regValue
     End Function
 #End Region
 
@@ -253,7 +255,7 @@ Public Class Util
     Shared Function IsKatakana(ByVal value As String) As Boolean
         ' + needs one character or more, so "" returns False, unlike IsNumeric. Half-width
         ' katakana do not match.
-        Dim reg As New Regex("^[ァ-ヶ|ー]+$")
+        Dim reg As New Regex("^[ァ-ヶー]+$")
         Return reg.IsMatch(value)
     End Function
 
@@ -316,7 +318,7 @@ Public Class Util
         ' 6 to 20 ASCII letters or digits, with at least one digit, one lowercase and one
         ' uppercase letter. "Abc123" passes; "abc123" fails. A Nothing pwd throws
         ' ArgumentNullException.
-        Dim regLen as new Regex("^[a-z|A-Z|0-9]{6,20}$")
+        Dim regLen as new Regex("^[a-zA-Z0-9]{6,20}$")
         Dim regNum as new Regex("[0-9]")
         Dim regLower as new Regex("[a-z]")
         Dim regUpper as new Regex("[A-Z]")

@@ -264,6 +264,8 @@ Public Class ManagerTests
         Assert.Contains("value=""前頁""", second)
         Assert.DoesNotContain("value=""次頁""", second)
         Assert.Equal(10, rows(Search(web, "kanji_sei", sei, "button", "前頁")))
+        Search(web, "kanji_sei", sei, "button", "次頁")
+        Assert.Equal(10, rows(Search(web, "kanji_sei", sei)))
     End Sub
 
     <Fact>

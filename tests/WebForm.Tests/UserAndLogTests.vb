@@ -102,6 +102,9 @@ Public Class UserAndLogTests
         Assert.DoesNotContain("value=""次頁""", page)
         page = s.Post("/User/UserManager", "operator_id", prefix, "button", "前頁")
         Assert.Contains($"<td>{prefix}00</td>", page)
+        ' A new search starts again on the first page.
+        s.Post("/User/UserManager", "operator_id", prefix, "button", "次頁")
+        Assert.Contains($"<td>{prefix}10</td>", s.Post("/User/UserManager", "operator_id", prefix & "1", "button", "検索"))
     End Sub
 
     <Fact>
@@ -125,6 +128,10 @@ Public Class UserAndLogTests
         Assert.Contains("value=""編集 花子""", page)
         Assert.Contains("checked=""checked"" id=""lock""", page)
         Assert.DoesNotContain("checked=""checked"" id=""Read""", page)
+        ' Another operator's edit page shows that operator's stored values, not the pending ones.
+        Dim other = NewId()
+        AddOperator(other, 1)
+        Assert.Contains("value=""テスト""", s.Get("/User/EditUser/" & other))
         s.Post("/User/EditUser/" & id, form)
         Assert.Contains("ユーザ更新完了", s.Post("/User/EditUserConfirm", "button", "保存"))
         Assert.Equal("Write,User Manager", Roles(id))
@@ -143,6 +150,9 @@ Public Class UserAndLogTests
         Assert.Contains("パスワード: **********", page)
         s.Post("/User/PasswordChangeConfirm", "button", "戻る")
         Assert.Equal("/User/PasswordChange/" & id, s.Url)
+        Dim other = NewId()
+        AddOperator(other, 1)
+        Assert.Contains("オペレータID: " & other, s.Get("/User/PasswordChange/" & other))
         s.Post("/User/PasswordChange/" & id, "password", "Xyz789", "password2", "Xyz789", "button", "確認")
         Assert.Contains("パスワード変更完了", s.Post("/User/PasswordChangeConfirm", "button", "保存"))
         Assert.Equal(Of Object)(True, Db.Scalar("SELECT ""INITIAL_PASSWORD"" FROM dbo.""MstUser"" WHERE ""OPERATOR_ID"" = $1
@@ -332,6 +342,8 @@ Public Class UserAndLogTests
             Assert.DoesNotContain("value=""次頁""", page)
             page = s.Post("/Log/" & t(0), "operator_id", id, "from_log_date", "2001/02/03", "to_log_date", "2001/02/03", "button", "前頁")
             Assert.Contains("2001/02/03 20:00:00", page)
+            s.Post("/Log/" & t(0), "operator_id", id, "from_log_date", "2001/02/03", "to_log_date", "2001/02/03", "button", "次頁")
+            Assert.Equal(20, Rows(s.Post("/Log/" & t(0), "operator_id", id, "from_log_date", "2001/02/03", "to_log_date", "2001/02/03", "button", "検索"), id))
         Next
     End Sub
 End Class

@@ -116,6 +116,16 @@ Public Class WebFormTests
             Assert.Contains("<h2>申込フォーム</h2>", s.Get(path))
             Assert.Equal("/", s.Url)
         Next
+        ' Posting Confirm also needs the entry just before it to have passed, and a session.
+        Dim mail = $"failed{DateTime.Now.Ticks:x}@test.example"
+        Send(s, Code(s))
+        Send(s, "00000", "e_mail", mail, "e_mail2", mail)
+        s.Post("/Home/Confirm", "button", "次へ")
+        Assert.Equal("/", s.Url)
+        Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM dbo.""RequestData"" WHERE ""E_MAIL"" = $1", mail))
+        For Each button In {"次へ", "戻る"}
+            Assert.Contains("<h2>申込フォーム</h2>", Site.WebForm().Post("/Home/Confirm", "button", button))
+        Next
     End Sub
 
     <Fact>

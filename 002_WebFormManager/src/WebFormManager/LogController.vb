@@ -93,20 +93,20 @@ Public Class LogController
         Dim toLogDate As DateTime = DateTime.MaxValue
         If (collection("to_log_date") <> "") Then
             ' One day is added so the end date covers its whole day. A to date of the 10th becomes
-            ' 00:00 on the 11th, and entries at exactly that instant also match because the test
-            ' is <=.
+            ' 00:00 on the 11th, and entries at exactly that instant do not match because the test
+            ' is <.
             toLogDate = DateTime.Parse(collection("to_log_date")).AddDays(1)
         End If
 
-        ' The page number lives in the session, so a submit with any button other than the
-        ' previous or next page button reruns the search on the same page.
+        ' The page number lives in the session; a submit with any button other than the previous or
+        ' next page button runs the search from the first page.
         Dim nowPage As Integer = If(Session("login_log_page"), 0)
         If collection("button") = "前頁" Then
             nowPage -= 1
         ElseIf collection("button") = "次頁" Then
             nowPage += 1
         Else
-            nowPage = nowPage
+            nowPage = 0
         End If
         Session("login_log_page") = nowPage
 
@@ -123,12 +123,12 @@ Public Class LogController
             totalRecord = (From r As LoginLog In db.GetTable(Of LoginLog)() _
                             Where (collection("operator_id") = "" OrElse r.OPERATOR_ID.Contains(collection("operator_id"))) _
                             AndAlso (collection("from_log_date") = "" OrElse r.LOGIN_DATE >= fromLogDate) _
-                            AndAlso (collection("to_log_date") = "" OrElse r.LOGIN_DATE <= toLogDate) _
+                            AndAlso (collection("to_log_date") = "" OrElse r.LOGIN_DATE < toLogDate) _
                             Select r).Count
             viewModel.LoginLog = (From r As LoginLog In db.GetTable(Of LoginLog)() _
                             Where (collection("operator_id") = "" OrElse r.OPERATOR_ID.Contains(collection("operator_id"))) _
                             AndAlso (collection("from_log_date") = "" OrElse r.LOGIN_DATE >= fromLogDate) _
-                            AndAlso (collection("to_log_date") = "" OrElse r.LOGIN_DATE <= toLogDate) _
+                            AndAlso (collection("to_log_date") = "" OrElse r.LOGIN_DATE < toLogDate) _
                             Order By r.LOGIN_DATE Descending).Skip(nowPage * pageSize).Take(pageSize)
 
         Catch ex As Exception
@@ -234,7 +234,7 @@ Public Class LogController
         ElseIf collection("button") = "次頁" Then
             nowPage += 1
         Else
-            nowPage = nowPage
+            nowPage = 0
         End If
         Session("download_log_page") = nowPage
 
@@ -246,12 +246,12 @@ Public Class LogController
             totalRecord = (From r As DownloadLog In db.GetTable(Of DownloadLog)() _
                             Where (collection("operator_id") = "" OrElse r.OPERATOR_ID.Contains(collection("operator_id"))) _
                             AndAlso (collection("from_log_date") = "" OrElse r.DOWNLOAD_DATE >= fromLogDate) _
-                            AndAlso (collection("to_log_date") = "" OrElse r.DOWNLOAD_DATE <= toLogDate) _
+                            AndAlso (collection("to_log_date") = "" OrElse r.DOWNLOAD_DATE < toLogDate) _
                             Select r).Count
             viewModel.DownloadLog = (From r As DownloadLog In db.GetTable(Of DownloadLog)() _
                             Where (collection("operator_id") = "" OrElse r.OPERATOR_ID.Contains(collection("operator_id"))) _
                             AndAlso (collection("from_log_date") = "" OrElse r.DOWNLOAD_DATE >= fromLogDate) _
-                            AndAlso (collection("to_log_date") = "" OrElse r.DOWNLOAD_DATE <= toLogDate) _
+                            AndAlso (collection("to_log_date") = "" OrElse r.DOWNLOAD_DATE < toLogDate) _
                             Order By r.DOWNLOAD_DATE Descending).Skip(nowPage * pageSize).Take(pageSize)
         Catch ex As Exception
             Return RedirectToAction("Maintenance", "Home")

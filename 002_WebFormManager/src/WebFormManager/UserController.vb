@@ -43,7 +43,7 @@ Public Class UserController
             Dim itemCount As Integer
 
             ' The page number is kept in the session between posts. The previous and next buttons
-            ' move it by one, and a search keeps the stored page.
+            ' move it by one, and a search starts again from the first page.
             Dim currentPageIndex As Object = Session("user_page")
             currentPage = If(currentPageIndex, 0)
             If collection("button") = "前頁" Then
@@ -51,7 +51,7 @@ Public Class UserController
             ElseIf collection("button") = "次頁" Then
                 currentPage += 1
             Else
-                currentPage = currentPage
+                currentPage = 0
             End If
             Session("user_page") = currentPage
             defaultPageSize = GetAppSetting("PageSizeUserList")
@@ -123,15 +123,15 @@ Public Class UserController
             Return RedirectToAction("Maintenance", "Home")
         End If
 
-        ' EditUserData is present when the user comes back from the confirm screen. In that case
-        ' the pending edits are shown instead of the stored row, and only the role list is rebuilt
-        ' from the database.
+        ' EditUserData for this operator is present when the user comes back from the confirm
+        ' screen. In that case the pending edits are shown instead of the stored row, and only the
+        ' role list is rebuilt from the database.
         Dim user = TryCast(Session("EditUserData"), EditUserData)
         Dim conString As String
         Dim db As WebFormDBDataContext
         conString = GetConnectionString()
         db = New WebFormDBDataContext(conString)
-        If user Is Nothing Then
+        If user Is Nothing OrElse user.OPERATOR_ID <> id Then
             Dim dbUser = (From u As MstUser In db.GetTable(Of MstUser)
                                    Where u.OPERATOR_ID = id).First()
             Dim userMap = (From rmap As MapRole In db.GetTable(Of MapRole)
@@ -652,7 +652,7 @@ Public Class UserController
         End If
 
         Dim changeData = TryCast(Session("PasswordChangeData"), PasswordChangeData)
-        If changeData Is Nothing Then
+        If changeData Is Nothing OrElse changeData.OPERATOR_ID <> id Then
             ViewData("operator_id") = id
         Else
             ViewData("operator_id") = changeData.OPERATOR_ID
