@@ -124,7 +124,7 @@ Public Class HomeController
 
         Dim obj As EntryData = New EntryData
         ' Any post to Entry takes the user back to the entry step; only a valid one moves on.
-        Session.Item("PID") = "PIDEntry"
+        Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Entry
 
         If collection("button") = "次へ" Then
             If (Session("WartermarkErrorCount") Is Nothing AndAlso obj IsNot Nothing AndAlso obj.IsBack) Then
@@ -192,8 +192,8 @@ Public Class HomeController
             ' This is cleared so that Entry shows the saved values again only after an explicit
             ' "戻る" from Confirm.
             obj.IsBack = False
-            ' Confirm GET compares against this exact string, spelling included.
-            Session.Item("PID") = "PIDCofirm"
+            ' Confirm GET compares against this page ID.
+            Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Confirm
             Session.Item("WartermarkErrorCount") = 0 '正常入力に出来た場合
             Return RedirectToAction("Confirm", "Home")
         ElseIf (Util.GetAppSetting("TEST_MODE").ToUpper <> "ON") Then
@@ -471,9 +471,9 @@ Public Class HomeController
     Function Confirm() As ActionResult
 
         Response.CacheControl = "no-cache"
-        ' This keeps the page from being opened directly; PID is set to "PIDCofirm" only after
+        ' This keeps the page from being opened directly; PID is set to pageId_Confirm only after
         ' Entry validation passes.
-        If (Session.Item("PID") <> "PIDCofirm") Then
+        If (Session.Item(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Confirm) Then
             Return RedirectToAction("Entry", "Home")
         End If
 
@@ -507,7 +507,7 @@ Public Class HomeController
     <HttpPost()> _
     Function Confirm(ByVal collection As FormCollection) As ActionResult
         ' Both buttons need the same step as Confirm GET: a validated entry in this session.
-        If (Session.Item("PID") <> "PIDCofirm") Then
+        If (Session.Item(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Confirm) Then
             Return RedirectToAction("Entry", "Home")
         End If
         Dim entryDataObj As EntryData = TryCast(Session("EntryData"), EntryData)
@@ -534,16 +534,16 @@ Public Class HomeController
 
             ' PID moves on only after SubmitChanges succeeds. Any exception goes to Maintenance,
             ' which clears the session.
-            Session.Item("PID") = "PIDThankyou"
+            Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Thankyou
             Return RedirectToAction("Thankyou", "Home")
         Else
             '確認画面での"戻る"
             entryDataObj.IsBack = True
 
-            ' With IsBack set, Entry refills the form. PID "PIDEntry" makes a direct Confirm GET
+            ' With IsBack set, Entry refills the form. PID pageId_Entry makes a direct Confirm GET
             ' send the user back to Entry.
             Session.Item("EntryData") = entryDataObj
-            Session.Item("PID") = "PIDEntry"
+            Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Entry
 
             Return RedirectToAction("Entry", "Home")
 
@@ -553,7 +553,7 @@ Public Class HomeController
 
     Function Thankyou() As ActionResult
         Response.CacheControl = "no-cache"
-        If (Session.Item("PID") <> "PIDThankyou") Then
+        If (Session.Item(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Thankyou) Then
             Return RedirectToAction("Entry", "Home")
         End If
 

@@ -1,8 +1,8 @@
 Imports Microsoft.VisualBasic
 
 ''' <summary>
-''' These values are compared as exact strings, so changing one means changing every place that
-''' reads it.
+''' Page IDs kept in the session under sessionID_PID. They are compared as exact strings, so every
+''' place that sets or checks one goes through these constants.
 ''' </summary>
 Public Class ScreenDefine
     Public Const pageId_Entry As String = "PIDEntry"

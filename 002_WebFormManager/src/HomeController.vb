@@ -573,7 +573,7 @@ Public Class HomeController
 
         If collection("button") = "ステータス更新" Then
             ' The PID marker lets StatusUpdate accept only requests that came through this button.
-            Session("PID") = "PIDHomeStatusUpdate"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Home_StatusUpdate
             Return RedirectToAction("StatusUpdate", "Home")
         End If
 
@@ -596,7 +596,7 @@ Public Class HomeController
         End If
 
         ' PIDチェック
-        If Session("PID") <> "PIDHomeStatusUpdate" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Home_StatusUpdate Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -647,7 +647,7 @@ Public Class HomeController
         End If
 
         ' PIDチェック
-        If Session("PID") <> "PIDHomeStatusUpdate" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Home_StatusUpdate Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -656,7 +656,7 @@ Public Class HomeController
             ' from the detail screen.
             Session("SelectStatus") = Nothing
             Session("StatusUpdateData") = Nothing
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Return RedirectToAction("Detail", "Home", New With {.id = Session("EditSeqId")})
         End If
 
@@ -689,7 +689,7 @@ Public Class HomeController
 
         ' From here on only the confirm step is accepted, and the edit POST is refused until the
         ' PID is reset.
-        Session("PID") = "PIDHomeStatusUpdateConfirm"
+        Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Home_StatusUpdateConfirm
         Return RedirectToAction("StatusUpdateConfirm", "Home")
     End Function
 
@@ -704,7 +704,7 @@ Public Class HomeController
         End If
 
         ' PIDチェック
-        If Session("PID") <> "PIDHomeStatusUpdateConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Home_StatusUpdateConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -731,7 +731,7 @@ Public Class HomeController
         End If
 
         ' PIDチェック
-        If Session("PID") <> "PIDHomeStatusUpdateConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_Home_StatusUpdateConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -740,7 +740,7 @@ Public Class HomeController
         If collection("button") = "戻る" Then
             ' Going back restores the edit PID and keeps StatusUpdateData, so the edit form
             ' reopens with the same values.
-            Session("PID") = "PIDHomeStatusUpdate"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Home_StatusUpdate
             Return RedirectToAction("StatusUpdate", "Home")
         End If
 
@@ -780,7 +780,7 @@ Public Class HomeController
         Session("MessageBoxMessage") = "ステータス更新が完了しました"
         Session("StatusUpdateData") = Nothing
         Session("SelectStatus") = Nothing
-        Session("PID") = Nothing
+        Session(ScreenDefine.sessionID_PID) = Nothing
         Return RedirectToAction("MessageBox", "Home")
     End Function
 

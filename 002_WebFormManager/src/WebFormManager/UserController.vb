@@ -109,7 +109,7 @@ Public Class UserController
 
         ElseIf collection("button") = "新規登録" Then
             ' This sets the token that NewUser GET and POST require.
-            Session("PID") = "PIDUserNewUser"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_NewUser
             Return RedirectToAction("NewUser", "User")
         Else
             Return View()
@@ -209,7 +209,7 @@ Public Class UserController
         End If
         'キャンセル押下時
         If collection("button") = "戻る" Then
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Session("EditUserData") = Nothing
             Return RedirectToAction("UserManager", "User")
         End If
@@ -283,7 +283,7 @@ Public Class UserController
             Return View(editData)
         End If
         Session("EditUserData") = editData
-        Session("PID") = "PIDUserEditUserConfirm"
+        Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_EditUserConfirm
         Return RedirectToAction("EditUserConfirm", "User")
     End Function
 
@@ -295,7 +295,7 @@ Public Class UserController
         End If
         ' PID is a single-step token. Only a valid EditUser post sets this value, so opening the
         ' confirm URL directly, or with a missing PID, redirects away.
-        If Session("PID") <> "PIDUserEditUserConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_EditUserConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
         Dim editData = TryCast(Session("EditUserData"), EditUserData)
@@ -323,7 +323,7 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserEditUserConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_EditUserConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
         Dim editData = TryCast(Session("EditUserData"), EditUserData)
@@ -331,7 +331,7 @@ Public Class UserController
         If collection("button") = "戻る" Then
             ' Returning to the edit step keeps EditUserData in the session, so EditUser GET shows
             ' the pending changes rather than the stored row.
-            Session("PID") = "PIDUserEditUser"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_EditUser
             Return RedirectToAction("EditUser/" & editData.OPERATOR_ID, "User")
         End If
 
@@ -379,7 +379,7 @@ Public Class UserController
         ' The pending edit is cleared after a successful save, so a later EditUser GET reads the
         ' database again.
         Session("EditUserData") = Nothing
-        Session("PID") = Nothing
+        Session(ScreenDefine.sessionID_PID) = Nothing
         Return RedirectToAction("MessageBox", "User")
 
     End Function
@@ -390,7 +390,7 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserNewUser" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_NewUser Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -431,12 +431,12 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserNewUser" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_NewUser Then
             Return RedirectToAction("Maintenance", "Home")
         End If
         ' キャンセル押下時
         If collection("button") = "戻る" Then
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Return RedirectToAction("UserManager", "User")
         End If
         ' The ID, the name and both password fields are trimmed. Leading and trailing spaces are
@@ -550,7 +550,7 @@ Public Class UserController
         newData.PASSWORD = collection("password")
         newData.ROLE = roleForSetting
         Session("NewUserData") = newData
-        Session("PID") = "PIDUserNewUserConfirm"
+        Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_NewUserConfirm
         Return RedirectToAction("NewUserConfirm", "User")
     End Function
 
@@ -560,7 +560,7 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserNewUserConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_NewUserConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -589,14 +589,14 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserNewUserConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_NewUserConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
         Dim newData = TryCast(Session("NewUserData"), NewUserData)
         ' back button press
         If collection("button") = "戻る" Then
-            Session("PID") = "PIDUserNewUser"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_NewUser
             Return RedirectToAction("NewUser", "User")
         End If
 
@@ -637,7 +637,7 @@ Public Class UserController
             Session("MessageBoxTitle") = "ユーザ登録完了"
             Session("MessageBoxMessage") = "ユーザ登録が完了しました"
             Session("NewUserData") = Nothing
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Return RedirectToAction("MessageBox", "User")
         Else
             Return View()
@@ -668,7 +668,7 @@ Public Class UserController
             Return RedirectToAction("Maintenance", "Home")
         End If
         If collection("button") = "戻る" Then
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Return RedirectToAction("UserManager", "User")
         End If
         If collection("button") = "確認" Then
@@ -707,9 +707,8 @@ Public Class UserController
                 Return PasswordChange(id)
             End If
 
-            ' This token is spelled the same way in both PasswordChangeConfirm actions, and all
-            ' three places have to match.
-            Session("PID") = "PIDUserPasswordChnageConfirm"
+            ' Both PasswordChangeConfirm actions check for this page ID.
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_PasswordChangeConfirm
             Return RedirectToAction("PasswordChangeConfirm", "User")
         Else
             Return View()
@@ -722,7 +721,7 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserPasswordChnageConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_PasswordChangeConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
@@ -739,14 +738,14 @@ Public Class UserController
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
             Return RedirectToAction("Maintenance", "Home")
         End If
-        If Session("PID") <> "PIDUserPasswordChnageConfirm" Then
+        If Session(ScreenDefine.sessionID_PID) <> ScreenDefine.pageId_User_PasswordChangeConfirm Then
             Return RedirectToAction("Maintenance", "Home")
         End If
 
         Dim changeData = TryCast(Session("PasswordChangeData"), PasswordChangeData)
         ' back button press
         If collection("button") = "戻る" Then
-            Session("PID") = "PIDUserPasswordChnage"
+            Session(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_User_PasswordChange
             Return RedirectToAction("PasswordChange/" & changeData.OPERATOR_ID, "User")
         End If
 
@@ -772,7 +771,7 @@ Public Class UserController
             Session("MessageBoxTitle") = "パスワード変更完了"
             Session("MessageBoxMessage") = "パスワード変更が完了しました"
             Session("PasswordChangeData") = Nothing
-            Session("PID") = Nothing
+            Session(ScreenDefine.sessionID_PID) = Nothing
             Return RedirectToAction("MessageBox", "User")
         Else
             Return View()
