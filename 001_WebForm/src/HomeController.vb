@@ -55,8 +55,8 @@ Public Class HomeController
         ' cannot show a cached image of an older code.
         ViewData.Item("watermarkUrl") = "../Home/watermark?s=" & System.DateTime.Now.Ticks
 
-        If Session.Item("WartermarkErrorCount") Is Nothing Then
-            Session.Item("WartermarkErrorCount") = 0
+        If Session.Item("WatermarkErrorCount") Is Nothing Then
+            Session.Item("WatermarkErrorCount") = 0
         End If
 
         Dim dt2 As New List(Of SelectListItem)()
@@ -127,8 +127,8 @@ Public Class HomeController
         Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Entry
 
         If collection("button") = "次へ" Then
-            If (Session("WartermarkErrorCount") Is Nothing AndAlso obj IsNot Nothing AndAlso obj.IsBack) Then
-                Session.Item("WartermarkErrorCount") = 0
+            If (Session("WatermarkErrorCount") Is Nothing AndAlso obj IsNot Nothing AndAlso obj.IsBack) Then
+                Session.Item("WatermarkErrorCount") = 0
             End If
 
             obj.KANJI_SEI = collection("kanji_sei").Trim
@@ -175,9 +175,9 @@ Public Class HomeController
                 ' The count lives in the session and is reset only by a fully valid submission, so
                 ' five wrong codes in total send the user to WatermarkError, not just five in a
                 ' row.
-                Session.Item("WartermarkErrorCount") += 1
+                Session.Item("WatermarkErrorCount") += 1
 
-                If Session.Item("WartermarkErrorCount") >= 5 Then
+                If Session.Item("WatermarkErrorCount") >= 5 Then
                     Return RedirectToAction("WatermarkError", "Home")
                 End If
             End If
@@ -194,7 +194,7 @@ Public Class HomeController
             obj.IsBack = False
             ' Confirm GET compares against this page ID.
             Session.Item(ScreenDefine.sessionID_PID) = ScreenDefine.pageId_Confirm
-            Session.Item("WartermarkErrorCount") = 0 '正常入力に出来た場合
+            Session.Item("WatermarkErrorCount") = 0 '正常入力に出来た場合
             Return RedirectToAction("Confirm", "Home")
         ElseIf (Util.GetAppSetting("TEST_MODE").ToUpper <> "ON") Then
             Return RedirectToAction("Entry", "Home")
@@ -255,7 +255,7 @@ Public Class HomeController
             If obj.KANJI_SEI.Length > 20 Then
                 ModelState.AddModelError("", "姓（漢字）は２０文字以内で入力してください")
             End If
-            If Util.IncludeHarfCharacter(obj.KANJI_SEI) Then
+            If Util.IncludeHalfCharacter(obj.KANJI_SEI) Then
                 ModelState.AddModelError("", "姓（漢字）に半角文字は使えません")
             End If
 
@@ -276,7 +276,7 @@ Public Class HomeController
             If obj.KANJI_MEI.Length > 20 Then
                 ModelState.AddModelError("", "名（漢字）は２０文字以内で入力してください")
             End If
-            If Util.IncludeHarfCharacter(obj.KANJI_MEI) Then
+            If Util.IncludeHalfCharacter(obj.KANJI_MEI) Then
                 ModelState.AddModelError("", "名（漢字）に半角文字は使えません")
             End If
 
@@ -346,7 +346,7 @@ Public Class HomeController
             If obj.ADDRESS1 = "" Then
                 ModelState.AddModelError("", "都道府県を入力してください")
             End If
-            If Util.IncludeHarfCharacter(obj.ADDRESS1) Then
+            If Util.IncludeHalfCharacter(obj.ADDRESS1) Then
                 ModelState.AddModelError("", "都道府県に半角文字は使えません")
             End If
                 If Util.IncludeSpecialCharacter(obj.ADDRESS1) Then
@@ -358,7 +358,7 @@ Public Class HomeController
                 If obj.ADDRESS2 = "" Then
                     ModelState.AddModelError("", "市区郡を入力してください")
                 End If
-                If Util.IncludeHarfCharacter(obj.ADDRESS2) Then
+                If Util.IncludeHalfCharacter(obj.ADDRESS2) Then
                     ModelState.AddModelError("", "市区郡に半角文字は使えません")
                 End If
                 If Util.IncludeSpecialCharacter(obj.ADDRESS2) Then
@@ -371,7 +371,7 @@ Public Class HomeController
                 If obj.ADDRESS3 = "" Then
                     ModelState.AddModelError("", "町名・番地を入力してください")
                 End If
-                If Util.IncludeHarfCharacter(obj.ADDRESS3) Then
+                If Util.IncludeHalfCharacter(obj.ADDRESS3) Then
                     ModelState.AddModelError("", "町名・番地に半角文字は使えません")
                 End If
                 If Util.IncludeSpecialCharacter(obj.ADDRESS3) Then
@@ -381,7 +381,7 @@ Public Class HomeController
                     ModelState.AddModelError("", "町名・番地は４０文字以内で入力してください")
                 End If
 
-                If Util.IncludeHarfCharacter(obj.ADDRESS4) Then
+                If Util.IncludeHalfCharacter(obj.ADDRESS4) Then
                     ModelState.AddModelError("", "マンション・アパート名に半角文字は使えません")
                 End If
                 If Util.IncludeSpecialCharacter(obj.ADDRESS4) Then

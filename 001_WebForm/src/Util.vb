@@ -14,7 +14,7 @@ Public Class Util
     ''' </summary>
     Public Shared Function GetAppSetting(ByVal Key As String) As String
         Dim Environment As String
-        Dim KeyRegistory As String
+        Dim KeyAppSetting As String
         Dim KeyEnv As String
 
         If HttpContext.Current.Session("Label" & Key) IsNot Nothing Then
@@ -23,7 +23,7 @@ Public Class Util
 
         '環境
         Environment = GetEnvironment()
-        KeyRegistory = ConfigurationManager.AppSettings(Key)
+        KeyAppSetting = ConfigurationManager.AppSettings(Key)
 
         '環境別
         Dim section As System.Collections.Hashtable = _
@@ -37,9 +37,9 @@ Public Class Util
 
             Return KeyEnv
         Else
-            HttpContext.Current.Session("Label" & Key) = KeyRegistory
+            HttpContext.Current.Session("Label" & Key) = KeyAppSetting
 
-            Return KeyRegistory
+            Return KeyAppSetting
         End If
     End Function
 
@@ -260,7 +260,7 @@ Public Class Util
 
     End Function
 
-    Public Shared Function IncludeHarfCharacter(ByVal value As String) As Boolean
+    Public Shared Function IncludeHalfCharacter(ByVal value As String) As Boolean
 
         Dim r As Regex
         ' Matches printable ASCII (space through tilde) and half-width katakana. One such

@@ -287,7 +287,7 @@ Public Class AccountController
     ''' </summary>
     ''' <returns></returns>
     Function MessageBox() As ActionResult
-        ViewData("MessagaBoxTitle") = Session("MessageBoxTitle")
+        ViewData("MessageBoxTitle") = Session("MessageBoxTitle")
         ViewData("MessageBoxMessage") = Session("MessageBoxMessage")
         Return View()
     End Function

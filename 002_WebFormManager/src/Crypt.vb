@@ -136,8 +136,8 @@ Public Class Crypt
         ' 20 hash bytes become 28 Base64 characters.
         Dim byteSource As Byte() = System.Text.Encoding.UTF8.GetBytes(PlainText)
         Dim sha1 As New SHA1CryptoServiceProvider
-        Dim byteMD5 As Byte() = sha1.ComputeHash(byteSource)
-        Return Convert.ToBase64String(byteMD5)
+        Dim byteSHA1 As Byte() = sha1.ComputeHash(byteSource)
+        Return Convert.ToBase64String(byteSHA1)
 
     End Function
 #End Region
@@ -153,9 +153,9 @@ Public Class Crypt
         Dim byteSource As Byte() = System.Text.Encoding.UTF8.GetBytes(PlainText)
         Dim sha256 As New SHA256CryptoServiceProvider
 
-        Dim byteMD5 As Byte() = sha256.ComputeHash(byteSource)
+        Dim byteSHA256 As Byte() = sha256.ComputeHash(byteSource)
 
-        Return Convert.ToBase64String(byteMD5)
+        Return Convert.ToBase64String(byteSHA256)
 
     End Function
 

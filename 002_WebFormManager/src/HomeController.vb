@@ -628,7 +628,7 @@ Public Class HomeController
 
             ' ステータス
             ViewData("status") = New SelectList(Items, "Value", "Text", sud.NEW_STATUS)
-            ViewData("comment") = sud.COMMNET
+            ViewData("comment") = sud.COMMENT
         End If
 
 
@@ -684,7 +684,7 @@ Public Class HomeController
         sud.SEQ_ID = Session("EditSeqId")
         sud.OLD_STATUS = Session("OldStatus")
         sud.NEW_STATUS = collection("status")
-        sud.COMMNET = collection("comment")
+        sud.COMMENT = collection("comment")
         Session("StatusUpdateData") = sud
 
         ' From here on only the confirm step is accepted, and the edit POST is refused until the
@@ -714,7 +714,7 @@ Public Class HomeController
         ViewData("seq_id") = sud.SEQ_ID
         ViewData("old_status") = Util.GetDataName("3", sud.OLD_STATUS)
         ViewData("new_status") = Util.GetDataName("3", sud.NEW_STATUS)
-        ViewData("comment") = sud.COMMNET
+        ViewData("comment") = sud.COMMENT
 
         Return View()
     End Function
@@ -763,7 +763,7 @@ Public Class HomeController
                 dc.updateStatus(sud.SEQ_ID, sud.NEW_STATUS, New_Status_Text)
 
                 ' statusHistoryテーブル登録
-                dc.insertStatusHistory(sud.SEQ_ID, sud.OLD_STATUS, Old_Status_Text, sud.NEW_STATUS, New_Status_Text, sud.COMMNET, account_info.OPERATOR_ID)
+                dc.insertStatusHistory(sud.SEQ_ID, sud.OLD_STATUS, Old_Status_Text, sud.NEW_STATUS, New_Status_Text, sud.COMMENT, account_info.OPERATOR_ID)
 
                 dc.SubmitChanges()
 
@@ -786,7 +786,7 @@ Public Class HomeController
 
 
     Function MessageBox() As ActionResult
-        ViewData("MessagaBoxTitle") = Session("MessageBoxTitle")
+        ViewData("MessageBoxTitle") = Session("MessageBoxTitle")
         ViewData("MessageBoxMessage") = Session("MessageBoxMessage")
         Return View()
     End Function

@@ -12,7 +12,7 @@ Public Class StatusUpdateData
     Public Property SEQ_ID As Integer
     Public Property OLD_STATUS As Integer
     Public Property NEW_STATUS As Integer
-    Public Property COMMNET As String
+    Public Property COMMENT As String
 End Class
 
 ''' <summary>

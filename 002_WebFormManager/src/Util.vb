@@ -113,17 +113,17 @@ Public Class Util
 
         ' プルダウン(名称)リストを取得
         ' ListItemに追加
-        Dim select1 = From var1 In GetDataXML.Descendants("WebFormData") _
-                Where var1.Attribute("Value1").Value = KeyNo _
-                Order By Integer.Parse(var1.Attribute("SortNo").Value)
+        Dim dataItems = From dataItem In GetDataXML.Descendants("WebFormData") _
+                Where dataItem.Attribute("Value1").Value = KeyNo _
+                Order By Integer.Parse(dataItem.Attribute("SortNo").Value)
 
 
         ' Matching items are appended after any entries already in ctrl. SortNo is parsed as an
         ' integer, so "10" sorts after "9", and a non-numeric SortNo throws FormatException.
-        For Each var As XElement In select1
+        For Each dataItem As XElement In dataItems
             ' CStr of a missing attribute gives Nothing rather than throwing.
-            Dim itemValue As String = CStr(var.Attribute("Value2"))
-            Dim itemName As String = CStr(var.Attribute("JPNAME"))
+            Dim itemValue As String = CStr(dataItem.Attribute("Value2"))
+            Dim itemName As String = CStr(dataItem.Attribute("JPNAME"))
             ctrl.Add(New System.Web.Mvc.SelectListItem With {.Text = itemName, .Value = itemValue})
 
         Next
@@ -140,13 +140,13 @@ Public Class Util
         ' プルダウン(名称)リストを取得
         Dim result As String = ""
         ' Returns "" when nothing matches. If several elements match, the last one wins.
-        Dim select1 = From var1 In GetDataXML.Descendants("WebFormData") _
-                Where CStr(var1.Attribute("Value1").Value) = keyNo _
-                AndAlso CStr(var1.Attribute("Value2").Value) = Code
+        Dim dataItems = From dataItem In GetDataXML.Descendants("WebFormData") _
+                Where dataItem.Attribute("Value1").Value = keyNo _
+                AndAlso dataItem.Attribute("Value2").Value = Code
 
 
-        For Each var As XElement In select1
-            result = CStr(var.Attribute("JPNAME"))
+        For Each dataItem As XElement In dataItems
+            result = CStr(dataItem.Attribute("JPNAME"))
         Next
         Return result
     End Function
@@ -165,11 +165,11 @@ Public Class Util
 
         Dim dataXmlPath As String = GetAppSetting("DataXmlPath")
         ' Web web.pathから実ファイルパスを取得
-        Dim pathDir As String = System.Web.HttpContext.Current.Server.MapPath(dataXmlPath)
-        Dim xml2 As XElement = XElement.Load(pathDir)
-        System.Web.HttpContext.Current.Session("SessionDataXmlPath") = xml2
+        Dim dataXmlFile As String = System.Web.HttpContext.Current.Server.MapPath(dataXmlPath)
+        Dim dataXml As XElement = XElement.Load(dataXmlFile)
+        System.Web.HttpContext.Current.Session("SessionDataXmlPath") = dataXml
 
-        Return xml2
+        Return dataXml
 
     End Function
 
@@ -271,7 +271,7 @@ Public Class Util
     ''' <summary>
     ''' 半角文字が含まれているかチェック
     ''' </summary>
-    Shared Function IncludeHarfCharacter(ByVal value As String) As Boolean
+    Shared Function IncludeHalfCharacter(ByVal value As String) As Boolean
         ' Covers ASCII space through tilde and the half-width katakana block. Tabs and line breaks
         ' do not count.
         Dim reg As New Regex("[ -~｡-ﾟ]+")

@@ -5,7 +5,7 @@ Imports System.Web.Mvc.Html
 Public Class LogController
     Inherits System.Web.Mvc.Controller
 
-    ' GET: /LogMain/
+    ' GET: /Log/LogMain
     Function LogMain() As ActionResult
         Dim account As AccountInfo = TryCast(Session("AccountInfo"), AccountInfo)
         ' Each action repeats this check because the session can expire or lack the role between
@@ -16,7 +16,7 @@ Public Class LogController
         Return View()
     End Function
 
-    ' GET: /LoginLog/
+    ' GET: /Log/LoginLog
     Function LoginLog() As ActionResult
         Dim account As AccountInfo = TryCast(Session("AccountInfo"), AccountInfo)
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
@@ -25,7 +25,7 @@ Public Class LogController
         Return View()
     End Function
 
-    ' POST: /LoginLog/
+    ' POST: /Log/LoginLog
     <HttpPost()> _
     Function LoginLog(ByVal collection As FormCollection) As ActionResult
         ' check session
@@ -155,7 +155,7 @@ Public Class LogController
     End Function
 
 
-    ' GET: /DownloadLog/
+    ' GET: /Log/DownloadLog
     Function DownloadLog() As ActionResult
         Dim account As AccountInfo = TryCast(Session("AccountInfo"), AccountInfo)
         If account Is Nothing OrElse Not account.ROLE("User Manager") Then
@@ -164,7 +164,7 @@ Public Class LogController
         Return View()
     End Function
 
-    ' POST: /DownloadLog/
+    ' POST: /Log/DownloadLog
     <HttpPost()> _
     Function DownloadLog(ByVal collection As FormCollection) As ActionResult
         ' check session

@@ -781,7 +781,7 @@ Public Class UserController
     ' GET: /User/MessageBox
     Function MessageBox() As ActionResult
         ' The view has to read the title under this exact ViewData key.
-        ViewData("MessagaBoxTitle") = Session("MessageBoxTitle")
+        ViewData("MessageBoxTitle") = Session("MessageBoxTitle")
         ViewData("MessageBoxMessage") = Session("MessageBoxMessage")
         Return View()
     End Function

@@ -1,7 +1,7 @@
 @Code
-    ViewData("Title") = ViewData("MessagaBoxTitle")
+    ViewData("Title") = ViewData("MessageBoxTitle")
 End Code
-<h2>@ViewData("MessagaBoxTitle")</h2>
+<h2>@ViewData("MessageBoxTitle")</h2>
 @Using Html.BeginForm()
     @<div>
     <p>@ViewData("MessageBoxMessage")</p>
