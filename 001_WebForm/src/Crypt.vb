@@ -45,9 +45,7 @@ Public Class Crypt
         ' Fill buffer.
         rng.GetBytes(data)
 
-        Dim key As String = BytesToHexString(data)
-
-        Return key
+        Return BytesToHexString(data)
 
     End Function
 

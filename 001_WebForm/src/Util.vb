@@ -99,7 +99,7 @@ Public Class Util
         If RegKey Is Nothing Then
             Return ""
         Else
-            Dim RegValue As String = RegKey.GetValue(Value, CType("", Object)).ToString()
+            Dim RegValue As String = RegKey.GetValue(Value, "").ToString()
             RegKey.Close()
             Return RegValue
         End If

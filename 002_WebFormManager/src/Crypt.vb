@@ -100,7 +100,7 @@ Public Class Crypt
         Dim chars As New StringBuilder(64)
         Dim i As Integer
         For i = 0 To bytes.Length - 1
-            chars.Append((String.Format("{0:X2}", bytes(i))))
+            chars.Append(String.Format("{0:X2}", bytes(i)))
         Next
         Return chars.ToString()
     End Function

@@ -129,7 +129,6 @@ Public Class HomeController
         '*****************************************
         Dim ConnectionString As String = Util.GetConnectionString()
         Dim dc As New WebFormDBDataContext(ConnectionString)
-        Dim index As Integer
         Dim count As Integer
         Dim model As New DBModelRequestData
         Dim seq_id As Integer = 0
@@ -181,9 +180,6 @@ Public Class HomeController
         ' 一頁表示数取得
         Dim page_size As Integer = Util.GetAppSetting("PageSizeRequestList")
 
-        ' カレントページ取得
-        index = current_page
-
         ' total件数取得
         count = 0
 
@@ -216,7 +212,7 @@ Public Class HomeController
                           (collection("email") = "" OrElse r.E_MAIL = collection("email")) And _
                           (collection("from_date") = "" OrElse r.REQUEST_DATE >= from_date) And _
                           (collection("to_date") = "" OrElse r.REQUEST_DATE < to_date) _
-                    Select r).Skip(index * page_size).Take(page_size)
+                    Select r).Skip(current_page * page_size).Take(page_size)
 
         Catch ex As Exception
             Return RedirectToAction("Maintenance", "Home")
@@ -226,18 +222,18 @@ Public Class HomeController
         '*****************************************
         ' ページング制御
         '*****************************************
-        model.CurrentPage = index
+        model.CurrentPage = current_page
 
-        If index = 0 Then
+        If current_page = 0 Then
             ' 戻りページの有無
             model.HasPrevPage = False
         Else
             model.HasPrevPage = True
         End If
 
-        ' A next page exists while rows remain past this page: with page_size 20, index 1 and
+        ' A next page exists while rows remain past this page: with page_size 20, current_page 1 and
         ' count 45, 40 < 45 gives True; with count 40 it gives False.
-        If (((index * page_size) + page_size) < count) Then
+        If (((current_page * page_size) + page_size) < count) Then
             ' 次頁の有無
             model.HasNextPage = True
         Else
@@ -426,10 +422,10 @@ Public Class HomeController
 
         ' CSVデータ生成
 
-        Response.ContentType = ("application/octet-stream")
+        Response.ContentType = "application/octet-stream"
         ' The file name carries both dates, e.g. WebForm_20200101_20200131.csv; the log below
         ' rebuilds the same name, so both must change together.
-        Response.AddHeader("Content-Disposition", ("attachment; filename=" & HttpUtility.UrlEncode("WebForm_" & from_year & from_month & from_day & "_" & to_year & to_month & to_day & ".csv")))
+        Response.AddHeader("Content-Disposition", "attachment; filename=" & HttpUtility.UrlEncode("WebForm_" & from_year & from_month & from_day & "_" & to_year & to_month & to_day & ".csv"))
         Dim csv_data As StringBuilder = New StringBuilder()
         ' An empty range still returns a file, holding the text "No Data" instead of rows.
         If model.RequestData.Count() = 0 Then

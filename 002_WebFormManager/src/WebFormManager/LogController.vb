@@ -114,7 +114,6 @@ Public Class LogController
         ' The page size comes from configuration and must be a positive integer, or Skip and Take
         ' return nothing.
         Dim pageSize As Integer = Util.GetAppSetting("PageSizeLoginLogList")
-        Dim currentPage = nowPage
         Dim totalRecord = 0
         Try
 
@@ -138,15 +137,15 @@ Public Class LogController
         End Try
 
         ' Assign view model
-        viewModel.CurrentPage = currentPage
-        If currentPage = 0 Then
+        viewModel.CurrentPage = nowPage
+        If nowPage = 0 Then
             viewModel.HasPrevPage = False
         Else
             viewModel.HasPrevPage = True
         End If
         ' With a page size of 20 on page 1, there is a next page if the total is over 40. For
         ' example, 45 rows give true and 40 rows give false.
-        If currentPage * pageSize + pageSize < totalRecord Then
+        If nowPage * pageSize + pageSize < totalRecord Then
             viewModel.HasNextPage = True
         Else
             viewModel.HasNextPage = False
@@ -239,7 +238,6 @@ Public Class LogController
         Session("download_log_page") = nowPage
 
         Dim pageSize As Integer = Util.GetAppSetting("PageSizeDownloadLogList")
-        Dim currentPage = nowPage
         Dim totalRecord = 0
         Try
 
@@ -259,13 +257,13 @@ Public Class LogController
         End Try
 
         ' Assign view model
-        viewModel.CurrentPage = currentPage
-        If currentPage = 0 Then
+        viewModel.CurrentPage = nowPage
+        If nowPage = 0 Then
             viewModel.HasPrevPage = False
         Else
             viewModel.HasPrevPage = True
         End If
-        If currentPage * pageSize + pageSize < totalRecord Then
+        If nowPage * pageSize + pageSize < totalRecord Then
             viewModel.HasNextPage = True
         Else
             viewModel.HasNextPage = False

@@ -44,8 +44,7 @@ Public Class UserController
 
             ' The page number is kept in the session between posts. The previous and next buttons
             ' move it by one, and a search starts again from the first page.
-            Dim currentPageIndex As Object = Session("user_page")
-            currentPage = If(currentPageIndex, 0)
+            currentPage = If(Session("user_page"), 0)
             If collection("button") = "前頁" Then
                 currentPage -= 1
             ElseIf collection("button") = "次頁" Then
@@ -55,8 +54,6 @@ Public Class UserController
             End If
             Session("user_page") = currentPage
             defaultPageSize = GetAppSetting("PageSizeUserList")
-
-            Dim thisPageUserData As Integer = currentPage
 
             itemCount = 0
             Try
@@ -88,19 +85,19 @@ Public Class UserController
                                                .DATE_CREATED = u.DATE_CREATED,
                                                .DISABLED = u.DISABLED,
                                                .LOCK = u.LOCK
-                                           }).Skip(thisPageUserData * defaultPageSize).Take(defaultPageSize)
+                                           }).Skip(currentPage * defaultPageSize).Take(defaultPageSize)
             Catch ex As Exception
                 Return RedirectToAction("Maintenance", "Home")
             End Try
-            userDataModel.CurrentPage = thisPageUserData
-            If thisPageUserData = 0 Then
+            userDataModel.CurrentPage = currentPage
+            If currentPage = 0 Then
                 userDataModel.HasPrevPage = False
             Else
                 userDataModel.HasPrevPage = True
             End If
             ' Example: page 2 with a page size of 10 shows rows 20 to 29. A next page exists only
             ' when 2*10+10 < itemCount, so 31 rows gives True and 30 rows gives False.
-            If thisPageUserData * defaultPageSize + defaultPageSize < itemCount Then
+            If currentPage * defaultPageSize + defaultPageSize < itemCount Then
                 userDataModel.HasNextPage = True
             Else
                 userDataModel.HasNextPage = False
@@ -674,7 +671,6 @@ Public Class UserController
         If collection("button") = "確認" Then
             ' Unlike NewUser, the password is not trimmed here, so surrounding spaces are
             ' validated and hashed as typed.
-            collection("password") = collection("password")
 
             'パスワード入力チェック
             ' パスワード必須項目
