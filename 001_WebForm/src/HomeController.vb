@@ -59,21 +59,21 @@ Public Class HomeController
             Session.Item("WatermarkErrorCount") = 0
         End If
 
-        Dim dt2 As New List(Of SelectListItem)()
+        Dim occupationList As New List(Of SelectListItem)()
         ' Category "2" is occupation and "1" is gender. These must match the codes passed to
         ' Util.GetDataName in the POST, or the stored text will not match the selected value.
-        Util.AddListItem(dt2, "2")
+        Util.AddListItem(occupationList, "2")
 
-        Dim list2 As SelectList
+        Dim occupationSelectList As SelectList
         ' IsBack is set after a failed validation and on "戻る" from Confirm. In those cases the
         ' form is refilled from the session object instead of starting empty.
         If obj IsNot Nothing AndAlso obj.IsBack Then
 
-            list2 = New SelectList(dt2, "Value", "Text", obj.OCCUPATION)
+            occupationSelectList = New SelectList(occupationList, "Value", "Text", obj.OCCUPATION)
         Else
-            list2 = New SelectList(dt2, "Value", "Text")
+            occupationSelectList = New SelectList(occupationList, "Value", "Text")
         End If
-        ViewData("occupation") = list2
+        ViewData("occupation") = occupationSelectList
 
         Dim genderList As List(Of SelectListItem) = New List(Of SelectListItem)
         Util.AddListItem(genderList, "1")

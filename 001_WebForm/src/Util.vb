@@ -120,9 +120,9 @@ Public Class Util
         Dim Value2 As String
         Dim JpName As String
 
-        For Each XElement As XElement In XElements
-            Value2 = XElement.Attribute("Value2")
-            JpName = XElement.Attribute("JPNAME")
+        For Each dataItem As XElement In XElements
+            Value2 = dataItem.Attribute("Value2")
+            JpName = dataItem.Attribute("JPNAME")
             ctrl.Add(New SelectListItem() With {.Text = JpName, .Value = Value2})
         Next
 
@@ -134,20 +134,20 @@ Public Class Util
     ''' <returns>表示用名称</returns>
     ''' <remarks></remarks>
     Public Shared Function GetDataName(ByVal keyNo As String, ByVal Code As String) As String
-        Dim XS_JPNAME As String = ""
+        Dim JpName As String = ""
          
         Dim XElements = From XTag As XElement In GetDataXML.Descendants("WebFormData") _
             Where XTag.Attribute("Value1").Value = keyNo _
             AndAlso XTag.Attribute("Value2").Value = Code
 
-        Dim XElement As XElement
+        Dim dataItem As XElement
 
         ' If several elements match, the last one wins. If none match, the result is "".
-        For Each XElement In XElements
-            XS_JPNAME = XElement.Attribute("JPNAME")
+        For Each dataItem In XElements
+            JpName = dataItem.Attribute("JPNAME")
         Next
 
-        Return XS_JPNAME
+        Return JpName
     End Function
 
     ''' <summary>
